@@ -1,4 +1,4 @@
-Imports log4net.ILog
+Imports log4net
 
 ''' <summary>
 ''' Recipient lookups. A failure is logged and returns Nothing, so callers cannot tell an error from

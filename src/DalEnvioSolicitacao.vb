@@ -1,4 +1,4 @@
-Imports log4net.ILog
+Imports log4net
 
 ''' <summary>
 ''' Send request lookups. A failed query is logged and returns Nothing, just like a missing row.

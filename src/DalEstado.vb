@@ -1,4 +1,4 @@
-Imports log4net.ILog
+Imports log4net
 
 ''' <summary>
 ''' State lookups. Every query failure is logged and gives Nothing instead of an exception.

@@ -1,4 +1,4 @@
-Imports log4net.ILog
+Imports log4net
 
 ''' <summary>
 ''' Queries db and logs through the Generics base rather than DalDB.getDb.

@@ -417,7 +417,7 @@ Partial Public Class DalUsuario
         Return New List(Of Email)
     End Function
 
-    Private Function ObterEmailsPedidoItem(ByVal pPedido As Pedido) As List(Of Email)
+    Private Function ObterEmailsPedidoItemPeriodo(ByVal pPedido As Pedido) As List(Of Email)
         Dim objPedidoIten = pPedido.PedidoItens.OrderBy(Function(obj) obj.CodPedidoItem And obj.IndAtivo).FirstOrDefault
         If objPedidoIten IsNot Nothing Then
             Return objPedidoIten.Emails.ToList
