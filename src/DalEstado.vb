@@ -38,7 +38,7 @@ Public Class DalEstado
             ' Rows with a null or empty NomeEstado are skipped. The comparison runs in the
             ' database, so case handling follows its collation.
             Return DalDB.getDb.Estados _
-                   .FirstOrDefault(Function(obj As VOL.EvimailContext.Estado) Not String.IsNullOrEmpty(obj.NomeEstado) AndAlso obj.NomeEstado.Equals(pNomeEstado))
+                   .FirstOrDefault(Function(obj As VOL.EvimailContext.Estado) obj.NomeEstado <> "" AndAlso obj.NomeEstado.Equals(pNomeEstado))
 
         Catch ex As Exception
             objLog.Error("BuscarPorNome (DalEstado): " & ex.Message)
@@ -60,7 +60,7 @@ Public Class DalEstado
             ' Same rules as the name lookup, applied to abbreviations such as DF. Rows without
             ' SiglaEstado never match.
             Return DalDB.getDb.Estados _
-                   .FirstOrDefault(Function(obj As VOL.EvimailContext.Estado) Not String.IsNullOrEmpty(obj.SiglaEstado) AndAlso obj.SiglaEstado.Equals(pSiglaEstado))
+                   .FirstOrDefault(Function(obj As VOL.EvimailContext.Estado) obj.SiglaEstado <> "" AndAlso obj.SiglaEstado.Equals(pSiglaEstado))
 
         Catch ex As Exception
             objLog.Error("BuscarPorSigla (DalEstado): " & ex.Message)

@@ -327,7 +327,7 @@ Partial Public Class DalUsuario
         Dim objEmails As New List(Of Email)
 
         Try
-
+            objEmails = New DalEmail().ObterEmailsEnviadosPorUsuario(codusuario)
         Catch ex As Exception
             objLog.Error("ObterTodosEmailsEnviados (DalUsuario): " & ex.Message)
         End Try
@@ -434,6 +434,7 @@ Partial Public Class DalUsuario
             Dim obj As Usuario = (From usu As Usuario In DalDB.getDb.Usuarios
                                  Where usu.CodUsuario = codUsuario
                                  Select usu).Single()
+            obj.UltIdEmailLido = ultidEmailLido
 
             DalDB.getDb.SubmitChanges()
 
