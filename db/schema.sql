@@ -33,3 +33,23 @@ CREATE TABLE Manutencao (CodManutencao serial PRIMARY KEY, NomeManutencao text);
 CREATE TABLE UsuarioManutencao (CodUsuarioManutencao serial PRIMARY KEY, EmailUsuario text, Senha text);
 CREATE TABLE Permissao (CodPermissao serial PRIMARY KEY, CodUsuarioManutencao int NOT NULL REFERENCES UsuarioManutencao,
     CodManutencao int NOT NULL REFERENCES Manutencao);
+
+-- The procedures that VOL maps, as functions: the SQL Server stand-in calls each by its name.
+-- Credits bought in paid orders (situation 2) on active items of credit services (type 2), less
+-- the e-mails sent on those items.
+CREATE FUNCTION procSaldoPorUsuario(pCodUsuario int) RETURNS TABLE (SaldoGeral int) AS $$
+    SELECT CAST(COALESCE(SUM(s.Quantidade - (SELECT COUNT(*) FROM Email e WHERE e.CodPedidoItem = i.CodPedidoItem)), 0) AS int)
+    FROM Pedido p JOIN PedidoIten i ON i.CodPedido = p.CodPedido JOIN Servico s ON s.CodServico = i.CodServico
+    WHERE p.CodUsuario = pCodUsuario AND p.CodSituacaoPedido = 2 AND i.IndAtivo = 1 AND s.CodTipoServico = 2
+$$ LANGUAGE sql;
+-- The back-office resources that the user with this e-mail holds a permission for.
+CREATE FUNCTION procListarRecursosPorUsuario(pEmailUsuario text) RETURNS SETOF Manutencao AS $$
+    SELECT m.* FROM Manutencao m JOIN Permissao p ON p.CodManutencao = m.CodManutencao
+    JOIN UsuarioManutencao u ON u.CodUsuarioManutencao = p.CodUsuarioManutencao
+    WHERE u.EmailUsuario = pEmailUsuario ORDER BY m.CodManutencao
+$$ LANGUAGE sql;
+-- The back-office resources that the user does not hold yet.
+CREATE FUNCTION procBuscarRecursosDisponiveis(pCodUsuarioManutencao int) RETURNS SETOF Manutencao AS $$
+    SELECT * FROM Manutencao m WHERE NOT EXISTS (SELECT 1 FROM Permissao p
+        WHERE p.CodManutencao = m.CodManutencao AND p.CodUsuarioManutencao = pCodUsuarioManutencao) ORDER BY m.CodManutencao
+$$ LANGUAGE sql;

@@ -5,7 +5,7 @@ Imports Marlin.Criptografia
 ''' Order lookups count an order only when its first item is active. Query failures are logged and
 ''' turned into Nothing or an empty list, never thrown.
 ''' </summary>
-Public Class DalPedido : Inherits DalGenerics(Of DalPedido)
+Public Class DalPedido : Inherits DalGenerics(Of EvimailContext.Pedido)
 
     Public Function BuscarPorIdentificador(ByVal pCodPedido As Integer) As EvimailContext.Pedido
         Try
