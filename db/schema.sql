@@ -53,3 +53,52 @@ CREATE FUNCTION procBuscarRecursosDisponiveis(pCodUsuarioManutencao int) RETURNS
     SELECT * FROM Manutencao m WHERE NOT EXISTS (SELECT 1 FROM Permissao p
         WHERE p.CodManutencao = m.CodManutencao AND p.CodUsuarioManutencao = pCodUsuarioManutencao) ORDER BY m.CodManutencao
 $$ LANGUAGE sql;
+-- The user's e-mails that pass the filters both e-mail searches share: each applies only when it
+-- is given, a flag only when it is 1. Those sent (pEnviado) and received (pRecebido); when
+-- neither flag is 1, both. Dates bound the sending day.
+CREATE FUNCTION EmailsFiltrados(pCodUsuario int, pEnviado int, pRecebido int, pRemetente text, pDestinatario text,
+    pAssunto text, pComAnexo int, pSemAnexo int, pConteudo int, pAnexo int, pDataInicial timestamp,
+    pDataFinal timestamp) RETURNS SETOF Email AS $$
+    SELECT * FROM Email e
+    WHERE (e.CodUsuario = pCodUsuario AND (pEnviado = 1 OR pRecebido IS DISTINCT FROM 1)
+           OR EXISTS (SELECT 1 FROM EmailDestinatario d WHERE d.CodEmail = e.CodEmail AND d.CodUsuario = pCodUsuario)
+              AND (pRecebido = 1 OR pEnviado IS DISTINCT FROM 1))
+      AND (pRemetente IS NULL OR e.Remetente ILIKE '%' || pRemetente || '%')
+      AND (pDestinatario IS NULL OR EXISTS (SELECT 1 FROM EmailDestinatario d
+           WHERE d.CodEmail = e.CodEmail AND d.NomeDestinatario ILIKE '%' || pDestinatario || '%'))
+      AND (pAssunto IS NULL OR e.Assunto ILIKE '%' || pAssunto || '%' OR pConteudo = 1 AND e.Conteudo ILIKE '%' || pAssunto || '%'
+           OR pAnexo = 1 AND EXISTS (SELECT 1 FROM EmailAnexo a WHERE a.CodEmail = e.CodEmail AND a.NomeArquivo ILIKE '%' || pAssunto || '%'))
+      AND (pComAnexo IS DISTINCT FROM 1 OR EXISTS (SELECT 1 FROM EmailAnexo a WHERE a.CodEmail = e.CodEmail))
+      AND (pSemAnexo IS DISTINCT FROM 1 OR NOT EXISTS (SELECT 1 FROM EmailAnexo a WHERE a.CodEmail = e.CodEmail))
+      AND (pDataInicial IS NULL OR CAST(e.DataEnvio AS date) >= CAST(pDataInicial AS date))
+      AND (pDataFinal IS NULL OR CAST(e.DataEnvio AS date) <= CAST(pDataFinal AS date))
+$$ LANGUAGE sql;
+-- Page pPaginaAtual (from 1) of the e-mails, newest first; pEntregue keeps those delivered to
+-- every recipient. pRegistros returns the number of all matches.
+CREATE FUNCTION procBuscarEmail(pCodUsuario int, pEnviado int, pRecebido int, pRemetente text, pDestinatario text,
+    pAssunto text, pComAnexo int, pSemAnexo int, pEntregue int, pConteudo int, pAnexo int,
+    pDataInicial timestamp, pDataFinal timestamp, pPaginaAtual int, pTamanhoPagina int, INOUT pRegistros int,
+    OUT CodEmail int, OUT Remetente text, OUT Assunto text, OUT DataEnvio timestamp) RETURNS SETOF record AS $$
+    SELECT CAST(COUNT(*) OVER () AS int), e.CodEmail, e.Remetente, e.Assunto, e.DataEnvio
+    FROM EmailsFiltrados(pCodUsuario, pEnviado, pRecebido, pRemetente, pDestinatario, pAssunto, pComAnexo, pSemAnexo,
+        pConteudo, pAnexo, pDataInicial, pDataFinal) e
+    WHERE pEntregue IS DISTINCT FROM 1
+       OR NOT EXISTS (SELECT 1 FROM EmailDestinatario d WHERE d.CodEmail = e.CodEmail AND d.IndEntregue = 0)
+    ORDER BY e.DataEnvio DESC NULLS LAST, e.CodEmail DESC
+    OFFSET (pPaginaAtual - 1) * pTamanhoPagina LIMIT pTamanhoPagina
+$$ LANGUAGE sql;
+-- The same search with one row for each recipient; pEntregue keeps the recipients delivered to,
+-- pPendente those not yet.
+CREATE FUNCTION procBuscarEmailDestinatarioIndividual(pCodUsuario int, pEnviado int, pRecebido int, pRemetente text,
+    pDestinatario text, pAssunto text, pComAnexo int, pSemAnexo int, pEntregue int, pPendente int,
+    pConteudo int, pAnexo int, pDataInicial timestamp, pDataFinal timestamp, pPaginaAtual int, pTamanhoPagina int,
+    INOUT pRegistros int, OUT CodEmail int, OUT Remetente text, OUT Assunto text, OUT DataEnvio timestamp,
+    OUT CodEmailDestinat int, OUT NomeDestinatario text, OUT IndEntregue boolean) RETURNS SETOF record AS $$
+    SELECT CAST(COUNT(*) OVER () AS int), e.CodEmail, e.Remetente, e.Assunto, e.DataEnvio, d.CodEmailDestinat,
+        d.NomeDestinatario, d.IndEntregue = 1
+    FROM EmailsFiltrados(pCodUsuario, pEnviado, pRecebido, pRemetente, pDestinatario, pAssunto, pComAnexo, pSemAnexo,
+        pConteudo, pAnexo, pDataInicial, pDataFinal) e JOIN EmailDestinatario d ON d.CodEmail = e.CodEmail
+    WHERE (pEntregue IS DISTINCT FROM 1 OR d.IndEntregue = 1) AND (pPendente IS DISTINCT FROM 1 OR d.IndEntregue = 0)
+    ORDER BY e.DataEnvio DESC NULLS LAST, e.CodEmail DESC, d.CodEmailDestinat
+    OFFSET (pPaginaAtual - 1) * pTamanhoPagina LIMIT pTamanhoPagina
+$$ LANGUAGE sql;

@@ -20,15 +20,15 @@ Module Program
         Dim estado As New Estado With {.NomeEstado = "Distrito Federal", .SiglaEstado = "DF"}
         dalEstado.Incluir(estado)
         Dim dalServico As New DAL.DalServico
-        dalServico.Incluir(New Servico With {.CodTipoServico = 2, .Quantidade = 500, .Preco = 45D})
-        dalServico.Incluir(New Servico With {.CodTipoServico = 2, .Quantidade = 100, .Preco = 10D})
+        Dim creditos As New Servico With {.CodTipoServico = 2, .Quantidade = 500, .Preco = 45D}
+        dalServico.Incluir(creditos)
         dalServico.SubmitChanges()
 
         NovaRequisicao()
         Console.WriteLine("Estado {0}: {1}", estado.CodEstado, dalEstado.BuscarPorIdentificador(estado.CodEstado).NomeEstado)
-        For Each servico In dalServico.RetornaPrecosPorTipoServico(2)
-            Console.WriteLine("Serviço {0}: {1} créditos por {2:0.00}", servico.CodServico, servico.Quantidade, servico.Preco)
-        Next
+        Console.WriteLine("Estado pela sigla DF: {0}", dalEstado.BuscarPorSigla("DF").NomeEstado)
+        Dim servico = dalServico.BuscarPorCodServico(creditos.CodServico)
+        Console.WriteLine("Serviço {0}: {1} créditos por {2:0.00}", servico.CodServico, servico.Quantidade, servico.Preco)
         Console.WriteLine("Telefone celular: código {0}", New DAL.DalTiposTelefone().BuscarTipoTelefoneCelular().CodTipoTel)
     End Sub
 

@@ -178,9 +178,10 @@ Public Class SqlCeCommand
                 End While
                 afetados = leitor.RecordsAffected
             End Using
-            ' A procedure's OUTPUT parameters come back as columns of its rows.
+            ' A procedure's OUTPUT parameters come back as columns of its rows; with no row, they
+            ' keep the value they were given.
             For Each saida In saidas
-                saida.Value.Value = If(tabela.Rows.Count > 0, tabela.Rows(0)(saida.Key), DBNull.Value)
+                If tabela.Rows.Count > 0 Then saida.Value.Value = tabela.Rows(0)(saida.Key)
             Next
             Return New SqlCeDataReader(tabela, afetados)
         Finally
