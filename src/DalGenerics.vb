@@ -71,9 +71,9 @@ Public Class DalGenerics(Of T As Class)
 
         Catch ex As Exception
             objLog.Error("DalGenerics (SubmitChanges): " & ex.Message)
-            ' Failures never return False. Callers get a new exception, and the original message
-            ' appears only in the log.
-            Throw New NotImplementedException
+            ' Failures never return False: callers get the original exception, and its message is
+            ' logged.
+            Throw
         End Try
 
     End Function

@@ -441,6 +441,7 @@ Partial Public Class DalUsuario
         Catch ex As Exception
 
             objLog.Error("InserirUltIdEmailLido (DalUsuario): " & ex.Message)
+            Throw
 
         End Try
 

@@ -35,22 +35,24 @@ Public Class DalUsuarioEmails
 
             Dim obj As UsuarioEmail = (From objAux As UsuarioEmail In getDb.UsuarioEmails
                     Where objAux.CodUsuarioEmail = pCodUsuarioEmail).FirstOrDefault
-            ' An unknown id leaves obj Nothing; that error is logged and nothing is saved.
+            ' An unknown id leaves obj Nothing; that error is logged and thrown.
             obj.indAtivo = True
             getDb.SubmitChanges()
         Catch ex As Exception
             objLog.Error("AlterarIndAtivo (DalUsuarioEmails): " & ex.Message)
+            Throw
         End Try
     End Sub
 
     Public Sub InserirEmail(objUsuarioEmail As UsuarioEmail)
 
         Try
-            ' Failures are only logged, so the caller cannot tell them from success.
+            ' Failures are logged and thrown to the caller.
             getDb.UsuarioEmails.InsertOnSubmit(objUsuarioEmail)
             getDb.SubmitChanges()
         Catch ex As Exception
             objLog.Error("InserirEmail (DalUsuarioEmails): " & ex.Message)
+            Throw
         End Try
     End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class DalUsuarioManutencao
             Return db.UsuarioManutencaos.FirstOrDefault(exp)
         Catch ex As Exception
             objLog.Error("dalUsuarios(ObterDetalhesUsuario): " & ex.Message)
-            Throw New NotImplementedException
+            Throw
         End Try
     End Function
 #End Region
@@ -46,6 +46,7 @@ Public Class DalUsuarioManutencao
         Dim listaPermissaos As New List(Of VOL.EvimailContext.Permissao)
         Try
             objUsuario = db.UsuarioManutencaos.FirstOrDefault(exp)
+            If objUsuario Is Nothing Then Return Nothing
             listaPermissaos = objUsuario.Permissaos.ToList
             listaPermissaos = objUsuario.Permissaos.OrderBy(Function(obj) obj.Manutencao.CodManutencao).ToList
             objUsuario.Permissaos.Clear()
@@ -55,7 +56,7 @@ Public Class DalUsuarioManutencao
             Return objUsuario
         Catch ex As Exception
             objLog.Error("dalUsuarios(ObterDetalhesUsuario): " & ex.Message)
-            Throw New NotImplementedException
+            Throw
         End Try
     End Function
 

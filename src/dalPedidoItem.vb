@@ -35,6 +35,7 @@ Public Class dalPedidoItem : Inherits DalGenerics(Of EvimailContext.PedidoIten)
 
         Catch ex As Exception
             objLog.Error("BuscarPorIdentificador (dalPedidoItem): " & ex.Message)
+            Throw
         End Try
     End Sub
 

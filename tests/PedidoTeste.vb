@@ -30,6 +30,7 @@ Public Class PedidoTeste
         Assert.Equal(ultimo.CodPedido, dalPedido.BuscarPorIdentificador(ultimo.CodPedido).CodPedido)
         Assert.Null(dalPedido.BuscarPorIdentificador(-1))
         Assert.Null(dalItem.BuscarPorIdentificador(-1))
+        Assert.ThrowsAny(Of Exception)(Sub() dalItem.AlterarIndAtivo(-1))
     End Sub
 
     <Fact>
@@ -66,6 +67,7 @@ Public Class PedidoTeste
         Assert.Equal("nova", New DalUsuarioManutencao().ObterDadosPorEmail(email).Senha)
         Assert.False(dal.AlterarSenha(ninguem, "nova"))
         Assert.Null(dal.ObterDadosPorEmail(ninguem))
+        Assert.Null(dal.ObterDetalhesUsuario(ninguem))
 
         Dim recursos As New dalRecurso
         Assert.Equal({relatorios, usuarios}, recursos.ListarRecursos(email).Select(Function(m) m.CodManutencao))

@@ -103,6 +103,7 @@ Public Class UsuarioTeste
         dal.InserirUltIdEmailLido(usuario.CodUsuario, "42")
         NovaRequisicao()
         Assert.Equal("42", dal.BuscarPorIdentificador(usuario.CodUsuario).UltIdEmailLido)
+        Assert.ThrowsAny(Of Exception)(Sub() dal.InserirUltIdEmailLido(-1, "42"))
     End Sub
 
 End Class
