@@ -27,7 +27,7 @@ Partial Public Class DalEmail
     End Function
 
     Public Function ObterEmailsEnviadosPorUsuario(ByVal codusuario As Integer) As List(Of EvimailContext.Email)
-        Dim emails As New List(Of EvimailContext.Email)
+        Dim emails As List(Of EvimailContext.Email)
         ' Only this user's active e-mails, highest CodEmail first. The list is empty when none
         ' match.
         emails = (From obj As EvimailContext.Email In DalDB.getDb.Emails _

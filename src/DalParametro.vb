@@ -13,8 +13,6 @@ Public Class DalParametro
     ''' <returns>Parametro encontrado</returns>
     Public Function ObterDetalhesParametro(ByVal pCodParametro As Integer) As VOL.EvimailContext.Parametro
 
-        Dim objParametro As New VOL.EvimailContext.Parametro
-
         Try
 
             ' Nothing when no parameter has this code. Unlike the other lookups, a query failure

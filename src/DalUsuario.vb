@@ -146,7 +146,6 @@ Partial Public Class DalUsuario
         Try
             Dim des As DESCrypt = New DESCrypt
             Dim objUsuario As Usuario = DalDB.getDb.Usuarios.FirstOrDefault(Function(obj) obj.Login = pLogin And obj.Senha = des.Encrypt(pSenha, Nothing, Nothing) And obj.indAtivo And obj.ConfirmacaoCadastro.DataConfirmacao IsNot Nothing)
-            des = Nothing
             Return objUsuario
         Catch ex As Exception
 
@@ -290,9 +289,7 @@ Partial Public Class DalUsuario
         Try
 
             Dim objDalPedido As New DalPedido
-            Dim objPedido As Pedido = Nothing
-
-            objPedido = (From obj In DalDB.getDb.Pedidos _
+            Dim objPedido As Pedido = (From obj In DalDB.getDb.Pedidos _
                         Order By obj.CodPedido Descending _
                         Where obj.CodUsuario = pCodUsuario And obj.PedidoItens IsNot Nothing And obj.PedidoItens.First().IndAtivo = True).FirstOrDefault
 
@@ -341,8 +338,6 @@ Partial Public Class DalUsuario
         Try
             Dim objDalPedido As New DalPedido
             Dim lstEmails As New List(Of Email)
-
-            Dim dtmIniPedidoAtual As DateTime = DateTime.Now
 
             Dim objPedidoAtual = objDalPedido.BuscarPorIdentificador(pCodPedido)
 

@@ -7,7 +7,6 @@ Public Class DalUsuarioManutencao
 #Region "Select"
     Function ObterDetalhesUsuario(ByVal CodUsuario As Integer) As VOL.EvimailContext.UsuarioManutencao
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.CodUsuarioManutencao = CodUsuario
-        Dim objUsuario As New VOL.EvimailContext.UsuarioManutencao
         Try
             Return db.UsuarioManutencaos.FirstOrDefault(exp)
         Catch ex As Exception
@@ -20,7 +19,6 @@ Public Class DalUsuarioManutencao
 #Region "Verificações"
     Function VerificarLogin(ByVal Identificacao As String, Optional ByVal CodUsuario As Integer = 0) As Boolean
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean))
-        Dim objUsuario As New VOL.EvimailContext.UsuarioManutencao
         Dim qtd As Integer
         Try
             If CodUsuario = 0 Then
@@ -42,12 +40,11 @@ Public Class DalUsuarioManutencao
 
     Function ObterDetalhesUsuario(ByVal Identificacao As String) As VOL.EvimailContext.UsuarioManutencao
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.EmailUsuario = Identificacao
-        Dim objUsuario As New VOL.EvimailContext.UsuarioManutencao
-        Dim listaPermissaos As New List(Of VOL.EvimailContext.Permissao)
+        Dim objUsuario As VOL.EvimailContext.UsuarioManutencao
+        Dim listaPermissaos As List(Of VOL.EvimailContext.Permissao)
         Try
             objUsuario = db.UsuarioManutencaos.FirstOrDefault(exp)
             If objUsuario Is Nothing Then Return Nothing
-            listaPermissaos = objUsuario.Permissaos.ToList
             listaPermissaos = objUsuario.Permissaos.OrderBy(Function(obj) obj.Manutencao.CodManutencao).ToList
             objUsuario.Permissaos.Clear()
             For i As Integer = 0 To listaPermissaos.Count - 1
@@ -62,7 +59,7 @@ Public Class DalUsuarioManutencao
 
     Sub ExcluirPermissoes(ByVal CodUsuario As Integer)
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.Permissao, Boolean)) = Function(obj) obj.CodUsuarioManutencao = CodUsuario
-        Dim listaPermissaos As New List(Of VOL.EvimailContext.Permissao)
+        Dim listaPermissaos As List(Of VOL.EvimailContext.Permissao)
         Try
             listaPermissaos = db.Permissaos.Where(exp).ToList
             db.Permissaos.DeleteAllOnSubmit(listaPermissaos)
@@ -75,7 +72,6 @@ Public Class DalUsuarioManutencao
 
     Function VerificarEmail(ByVal Email As String, Optional ByVal CodUsuario As Integer = 0) As Boolean
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean))
-        Dim objUsuario As New VOL.EvimailContext.UsuarioManutencao
         Dim qtd As Integer
         Try
             If CodUsuario = 0 Then
@@ -99,7 +95,6 @@ Public Class DalUsuarioManutencao
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.EmailUsuario = EmailUsario
         Dim objUsuario As VOL.EvimailContext.UsuarioManutencao
         Try
-            objUsuario = New VOL.EvimailContext.UsuarioManutencao()
             objUsuario = db.UsuarioManutencaos.FirstOrDefault(exp)
             objUsuario.Senha = NovaSenha
             db.SubmitChanges()
@@ -114,7 +109,6 @@ Public Class DalUsuarioManutencao
         Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.EmailUsuario = email
         Dim objUsuario As VOL.EvimailContext.UsuarioManutencao
         Try
-            objUsuario = Nothing
             objUsuario = db.UsuarioManutencaos.FirstOrDefault(exp)
             Return objUsuario
         Catch ex As Exception

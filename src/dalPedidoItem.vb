@@ -19,7 +19,7 @@ Public Class dalPedidoItem : Inherits DalGenerics(Of EvimailContext.PedidoIten)
 
     Public Sub AlterarIndAtivo(ByVal pCodPedido As String, Optional ByVal ativo As Boolean = True)
         Try
-            Dim pedidoItem As New VOL.EvimailContext.PedidoIten
+            Dim pedidoItem As VOL.EvimailContext.PedidoIten
             ' Only the first item found for the order is changed. Other items of the same order
             ' keep their flag, which matches the first-item check in DalPedido.
             pedidoItem = (From item In DalDB.getDb.PedidoItens _

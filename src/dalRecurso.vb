@@ -1,6 +1,5 @@
 Public Class dalRecurso : Inherits Generics
     Public Function ListarRecursos(ByVal Identificacao As String) As List(Of VOL.EvimailContext.Manutencao)
-        Dim lista As New List(Of VOL.EvimailContext.Manutencao)
         Try
             ' The procedure's rows are materialized here. Failures are logged and reach the caller
             ' as an exception, not as an empty list.
@@ -13,7 +12,6 @@ Public Class dalRecurso : Inherits Generics
     End Function
 
     Public Function ListarRecursosDisponiveis(ByVal CodUsuario As Integer) As List(Of VOL.EvimailContext.Manutencao)
-        Dim lista As New List(Of VOL.EvimailContext.Manutencao)
         Try
 
             ' Same failure rule as ListarRecursos: logged, then thrown to the caller.
