@@ -91,8 +91,8 @@ Public Class DalUsuarioManutencao
         End Try
     End Function
 
-    Function AlterarSenha(ByVal EmailUsario As String, ByVal NovaSenha As String) As Boolean
-        Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.EmailUsuario = EmailUsario
+    Function AlterarSenha(ByVal EmailUsuario As String, ByVal NovaSenha As String) As Boolean
+        Dim exp As Expression(Of Func(Of VOL.EvimailContext.UsuarioManutencao, Boolean)) = Function(obj) obj.EmailUsuario = EmailUsuario
         Dim objUsuario As VOL.EvimailContext.UsuarioManutencao
         Try
             objUsuario = db.UsuarioManutencaos.FirstOrDefault(exp)

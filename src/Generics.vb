@@ -37,9 +37,9 @@ Public Class Generics
 
     Public Sub Atualizar(Of T As Class)(ByVal entity As T)
         Try
-            Dim _entity = db.GetTable(Of T)()
+            Dim tabela = db.GetTable(Of T)()
 
-            _entity.Attach(entity)
+            tabela.Attach(entity)
 
             ' Attach marks the entity unchanged; reloading database values as originals while
             ' keeping the caller's makes SubmitChanges find and write the differences.
